@@ -6,7 +6,7 @@ Imports System.Text
 Module GlobalFunctions
 
     Public MainForm As Form1
-    Public ServerURL As String = "http://www.dateservice.example/bws/ver/getdateex2.ashx"
+    Public ServerURL As String = If(ConfigurationManager.AppSettings("ServerURL"), "http://www.dateservice.example/bws/ver/getdateex2.ashx")
     Public LicenseMode As Boolean = False
 
     Public Structure AppLicense
@@ -250,7 +250,7 @@ Module GlobalFunctions
             {"+1876", "Jamaica"}
         }
 
-        For Each countryCode As String In countryCodeMap.Keys
+        For Each countryCode As String In countryCodeMap.Keys.OrderByDescending(Function(k) k.Length)
             If Not IsNothing(mobileNumber) Then
                 If mobileNumber.StartsWith(countryCode) Then
                     Return countryCodeMap(countryCode)
