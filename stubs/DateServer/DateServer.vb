@@ -5,7 +5,7 @@
 Public Module DateServer
 
     Public Sub Main(args As String())
-        Dim listener = Start(If(args.Length > 0, args(0), "http://127.0.0.1:8080/bws/ver/getdateex2.ashx/"), If(args.Length > 1, args(1), Nothing))
+        Start(If(args.Length > 0, args(0), "http://127.0.0.1:8080/bws/ver/getdateex2.ashx/"), If(args.Length > 1, args(1), Nothing))
         Console.WriteLine("Date server listening")
         Thread.Sleep(Timeout.Infinite)
     End Sub
