@@ -453,7 +453,7 @@ Module GlobalFunctions
         Try
             Dim WebClient As New WebClient
             strDate = ServerDecrypt(WebClient.DownloadString(ServerURL))
-            _Date = CDate(strDate)
+            _Date = Date.ParseExact(strDate, "yyyyMMdd", Nothing)
         Catch ex As Exception
             _Date = Now
         End Try

@@ -51,6 +51,7 @@ Public Class JobTests
         Dim server = DateServer.Start(ServerURL & "/", "20300115")
         Try
             Assert.Equal(20300115L, GetDate())
+            Assert.Equal(#1/15/2030#, GetServerDate())
         Finally
             server.Close()
         End Try
