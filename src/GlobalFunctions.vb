@@ -313,23 +313,21 @@ Module GlobalFunctions
     End Function
 
     Function GetMacAddress() As String
-        Dim macAddress() As Net.NetworkInformation.NetworkInterface = System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces
-        Return macAddress(1).GetPhysicalAddress.ToString
+        Dim networkInterfaces() As Net.NetworkInformation.NetworkInterface = System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces
+        Return networkInterfaces(1).GetPhysicalAddress.ToString
     End Function
 
     Function ConvertMactolong(ByVal mac As String) As String
-        Dim rstrong As String = ""
-        Dim microsoftTeam As Char
-        For Each microsoftTeam In mac
-            rstrong += CStr(AscW(microsoftTeam))
+        Dim longMac As String = ""
+        Dim character As Char
+        For Each character In mac
+            longMac += CStr(AscW(character))
         Next
-        Return rstrong
+        Return longMac
     End Function
 
     Function GetLongMac() As String
-        Dim strMacLong As String
-        strMacLong = ConvertMactolong(GetMacAddress)
-        Return strMacLong
+        Return ConvertMactolong(GetMacAddress)
     End Function
 
     <Obsolete>
