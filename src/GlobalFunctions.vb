@@ -297,19 +297,17 @@ Module GlobalFunctions
     End Function
 
     Function GetTx() As String
-        Dim char1, caracter1 As Integer
+        Dim randomNumber As Integer
         Randomize()
-        char1 = Int(Rnd() * 100000) + 100000
-        caracter1 = char1
-        Return Now.ToString("yyyyMMddHHmmss") + "_" + caracter1.ToString
+        randomNumber = Int(Rnd() * 100000) + 100000
+        Return Now.ToString("yyyyMMddHHmmss") + "_" + randomNumber.ToString
     End Function
 
     Function TxtID() As String
-        Dim char1, caracter1 As Integer
+        Dim randomNumber As Integer
         Randomize()
-        char1 = Int(Rnd() * 1000) + 1000
-        caracter1 = char1
-        Return Now.ToString("yyyyMMddHHmmss") + caracter1.ToString
+        randomNumber = Int(Rnd() * 1000) + 1000
+        Return Now.ToString("yyyyMMddHHmmss") + randomNumber.ToString
     End Function
 
     Function GetMacAddress() As String
